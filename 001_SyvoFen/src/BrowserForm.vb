@@ -1,0 +1,3 @@
+Public Class BrowserForm
+
+End Class
