@@ -330,51 +330,51 @@ Public Class tora3auxForm
                     End If
                 End Try
             End If
+        End If
 
-            ' 起動
-            If bInstall And (Not bNoExec) AndAlso Not bCheckOnly AndAlso iniServer.sExecute <> "" Then
-                Try
-                    If IO.File.Exists(iniServer.sExecute) Then
-                        ' 更新セットがすべてインストールされ、起動指定と起動アプリファイル名が
-                        ' 記録されている時
-                        Dim processInfo As New ProcessStartInfo()
-                        processInfo.FileName = iniServer.sExecute
-                        If Not sbParamString Is Nothing AndAlso 0 < sbParamString.Length Then
-                            ' Drop the single leading space that the first appended argument
-                            ' added.
-                            processInfo.Arguments = sbParamString.ToString().Substring(1)
-                        End If
-                        processInfo.WorkingDirectory = IO.Path.GetDirectoryName(iniServer.sExecute)
-                        processInfo.WindowStyle = ProcessWindowStyle.Normal
-                        SyvoFen.Util.WriteLog(String.Format("Run {0} / {1}", processInfo.FileName, processInfo.Arguments), (0 < DebugMode))
-                        Process.Start(processInfo)
-                    Else
-                        MessageBox.Show(String.Format("{0}が見つからないため {1}が起動できません。プログラムの開発元にご相談ください。", _
-                                                       iniServer.sExecute, _
-                                                       iniServer.sAppName), _
-                                        iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ' 起動
+        If bInstall And (Not bNoExec) AndAlso Not bCheckOnly AndAlso iniServer.sExecute <> "" Then
+            Try
+                If IO.File.Exists(iniServer.sExecute) Then
+                    ' 更新セットがすべてインストールされ、起動指定と起動アプリファイル名が
+                    ' 記録されている時
+                    Dim processInfo As New ProcessStartInfo()
+                    processInfo.FileName = iniServer.sExecute
+                    If Not sbParamString Is Nothing AndAlso 0 < sbParamString.Length Then
+                        ' Drop the single leading space that the first appended argument
+                        ' added.
+                        processInfo.Arguments = sbParamString.ToString().Substring(1)
                     End If
-                Catch ex As System.Exception
-                    MessageBox.Show("以下のエラーが発生しました。プログラムの開発元にお問い合わせください。" & Chr(13) & Chr(10) & ex.Message, _
-                                    iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                End Try
-            Else
-                ' The retry instance only reports the message. A normal run restarts Caller with
-                ' "recall" and the Domain/User values instead.
-                If Retry Then
-                    If Not String.IsNullOrEmpty(strMessage) Then
-                        MessageBox.Show(strMessage, iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    End If
+                    processInfo.WorkingDirectory = IO.Path.GetDirectoryName(iniServer.sExecute)
+                    processInfo.WindowStyle = ProcessWindowStyle.Normal
+                    SyvoFen.Util.WriteLog(String.Format("Run {0} / {1}", processInfo.FileName, processInfo.Arguments), (0 < DebugMode))
+                    Process.Start(processInfo)
                 Else
-                    If Not bCheckOnly AndAlso Not String.IsNullOrEmpty(Caller) AndAlso IO.File.Exists(tora3auxForm.Caller) Then
-                        Dim processInfo As New ProcessStartInfo()
-                        processInfo.FileName = Caller
-                        processInfo.Arguments = String.Format("recall ""Domain:{0}"" ""User:{1}""", Domain, User)
-                        processInfo.WorkingDirectory = IO.Path.GetDirectoryName(Caller)
-                        processInfo.WindowStyle = ProcessWindowStyle.Normal
-                        SyvoFen.Util.WriteLog(String.Format("Recall {0} / {1}", processInfo.FileName, processInfo.Arguments), (0 < DebugMode))
-                        Process.Start(processInfo)
-                    End If
+                    MessageBox.Show(String.Format("{0}が見つからないため {1}が起動できません。プログラムの開発元にご相談ください。", _
+                                                   iniServer.sExecute, _
+                                                   iniServer.sAppName), _
+                                    iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End If
+            Catch ex As System.Exception
+                MessageBox.Show("以下のエラーが発生しました。プログラムの開発元にお問い合わせください。" & Chr(13) & Chr(10) & ex.Message, _
+                                iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End Try
+        Else
+            ' The retry instance only reports the message. A normal run restarts Caller with
+            ' "recall" and the Domain/User values instead.
+            If Retry Then
+                If Not String.IsNullOrEmpty(strMessage) Then
+                    MessageBox.Show(strMessage, iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                End If
+            Else
+                If Not bCheckOnly AndAlso Not String.IsNullOrEmpty(Caller) AndAlso IO.File.Exists(tora3auxForm.Caller) Then
+                    Dim processInfo As New ProcessStartInfo()
+                    processInfo.FileName = Caller
+                    processInfo.Arguments = String.Format("recall ""Domain:{0}"" ""User:{1}""", Domain, User)
+                    processInfo.WorkingDirectory = IO.Path.GetDirectoryName(Caller)
+                    processInfo.WindowStyle = ProcessWindowStyle.Normal
+                    SyvoFen.Util.WriteLog(String.Format("Recall {0} / {1}", processInfo.FileName, processInfo.Arguments), (0 < DebugMode))
+                    Process.Start(processInfo)
                 End If
             End If
         End If
