@@ -38,7 +38,7 @@ Public Class DownloaderTests
             oSite.WriteList("[update]", oSite.Offer("a.txt", "a", dtList, "$$needed$$"))
             Using p As Process = Start(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs, oSite.Temp)
                 Assert.True(AnswerBox("Jobの更新", "No"))
-                Assert.True(p.WaitForExit(20000))
+                Assert.True(Ended(p))
                 Assert.Equal(0, p.ExitCode)
             End Using
             Assert.False(File.Exists(Path.Combine(oSite.AppDir, "a.txt")))
@@ -57,7 +57,7 @@ Public Class DownloaderTests
             oSite.WriteList("[update]", oSite.Offer("a.txt", "a", dtList, "$$hoped$$", 5))
             Using p As Process = Start(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs & " retry", oSite.Temp)
                 Assert.True(AnswerBox("Jobの更新"))
-                Assert.True(p.WaitForExit(20000))
+                Assert.True(Ended(p))
                 Assert.NotEqual(0, p.ExitCode)
             End Using
             Assert.False(File.Exists(Path.Combine(oSite.AppDir, "a.txt")))

@@ -16,7 +16,7 @@ Public Class StartupTests
             oSite.WriteList("[update]")
             Dim sExe As String = Path.Combine(oSite.AppDir, "Startup_sales.exe")
             Assert.Equal(0, Run(sExe, """a b""", oSite.Temp))
-            Assert.True(WaitUntil(Function() File.Exists(Path.Combine(oSite.AppDir, "app.out"))))
+            Assert.True(WaitUntil(Function() ReadLog(oSite.Temp).Contains("*** Exit NPUpdater") AndAlso File.Exists(Path.Combine(oSite.AppDir, "app.out"))))
             Assert.Equal("a b" & vbLf, File.ReadAllText(Path.Combine(oSite.AppDir, "app.out")))
             Assert.Contains(String.Format("Call {0} / ""a b"" ""Caller:{1}"" ""Domain:{2}"" ""User:{3}"" ""MyConf:{4}""",
                 Path.Combine(sUpd, "SolriRix.exe"), sExe, Environment.UserDomainName, Environment.UserName, Path.Combine(sUpd, "sales.ini")), ReadLog(oSite.Temp))
@@ -42,7 +42,7 @@ Public Class StartupTests
         CopyPrograms(sDir, "Startup.exe")
         Using p As Process = Start(Path.Combine(sDir, "Startup.exe"), "", sDir)
             Assert.True(AnswerBox("ファイルの自動アップデート"))
-            Assert.True(p.WaitForExit(20000))
+            Assert.True(Ended(p))
         End Using
     End Sub
 

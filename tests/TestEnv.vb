@@ -91,12 +91,21 @@ Public Module TestEnv
         End Using
     End Function
 
-    ''' <summary>Waits for the message box titled sTitle, then clicks its button sButton.</summary>
+    ''' <summary>Waits for the message box titled sTitle, then clicks its button sButton until the box is gone.</summary>
     Public Function AnswerBox(ByVal sTitle As String, Optional ByVal sButton As String = "OK") As Boolean
         If Not WaitUntil(Function() WindowNames().Any(Function(s) s.Contains(sTitle)) AndAlso WindowNames().Contains(sButton), 40) Then Return False
-        Thread.Sleep(500)
-        Process.Start("xdotool", "search --name ^" & sButton & "$ mousemove --window %1 5 5 click 1").WaitForExit()
-        Return True
+        Return WaitUntil(Function()
+                             Process.Start("xdotool", "search --name ^" & sButton & "$ mousemove --window %1 5 5 click 1").WaitForExit()
+                             Thread.Sleep(1000)
+                             Return Not WindowNames().Contains(sButton)
+                         End Function, 30)
+    End Function
+
+    ''' <summary>Whether the program ended by itself within 20 s; one that didn't is ended.</summary>
+    Public Function Ended(ByVal p As Process) As Boolean
+        If p.WaitForExit(20000) Then Return True
+        p.Kill()
+        Return False
     End Function
 
     Public Function RunOnceKey() As RegistryKey
@@ -121,6 +130,7 @@ Public Class ListServer
     Public ReadOnly Url As String
     Public ReadOnly Requests As New List(Of String)
     Private ReadOnly oListener As New HttpListener()
+    Private ReadOnly sServed As String
 
     Public Sub New(ByVal sRoot As String, Optional ByVal bBasicAuth As Boolean = False)
         Dim oPort As New Sockets.TcpListener(IPAddress.Loopback, 0)
@@ -130,29 +140,28 @@ Public Class ListServer
         oListener.Prefixes.Add(Url)
         If bBasicAuth Then oListener.AuthenticationSchemes = AuthenticationSchemes.Basic
         oListener.Start()
-        Dim oThread As New Thread(
-            Sub()
-                While oListener.IsListening
-                    Try
-                        Dim ctx As HttpListenerContext = oListener.GetContext()
-                        Dim sUser As String = If(ctx.User Is Nothing, "", CType(ctx.User.Identity, HttpListenerBasicIdentity).Name & ":" & CType(ctx.User.Identity, HttpListenerBasicIdentity).Password & " ")
-                        SyncLock Requests
-                            Requests.Add(sUser & ctx.Request.RawUrl)
-                        End SyncLock
-                        Dim sFile As String = Path.Combine(sRoot, ctx.Request.Url.AbsolutePath.TrimStart("/"c))
-                        If File.Exists(sFile) Then
-                            Dim data As Byte() = File.ReadAllBytes(sFile)
-                            ctx.Response.OutputStream.Write(data, 0, data.Length)
-                        Else
-                            ctx.Response.StatusCode = 404
-                        End If
-                        ctx.Response.Close()
-                    Catch ex As Exception
-                    End Try
-                End While
-            End Sub)
-        oThread.IsBackground = True
-        oThread.Start()
+        sServed = sRoot
+        oListener.BeginGetContext(AddressOf Answer, Nothing)
+    End Sub
+
+    Private Sub Answer(ByVal ar As IAsyncResult)
+        Try
+            Dim ctx As HttpListenerContext = oListener.EndGetContext(ar)
+            oListener.BeginGetContext(AddressOf Answer, Nothing)
+            Dim sUser As String = If(ctx.User Is Nothing, "", CType(ctx.User.Identity, HttpListenerBasicIdentity).Name & ":" & CType(ctx.User.Identity, HttpListenerBasicIdentity).Password & " ")
+            SyncLock Requests
+                Requests.Add(sUser & ctx.Request.RawUrl)
+            End SyncLock
+            Dim sFile As String = Path.Combine(sServed, ctx.Request.Url.AbsolutePath.TrimStart("/"c))
+            If File.Exists(sFile) Then
+                Dim data As Byte() = File.ReadAllBytes(sFile)
+                ctx.Response.OutputStream.Write(data, 0, data.Length)
+            Else
+                ctx.Response.StatusCode = 404
+            End If
+            ctx.Response.Close()
+        Catch ex As Exception
+        End Try
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -83,7 +83,7 @@ Public Class UpdaterTests
                 Dim sExe As String = Updater(oSite, "offline=" & nOffline)
                 Using p As Process = Start(sExe, "x ""Caller:" & oSite.Caller & """", oSite.Temp)
                     Assert.True(AnswerBox("Jobの更新"))
-                    Assert.True(p.WaitForExit(20000))
+                    Assert.True(Ended(p))
                 End Using
                 Assert.Equal(nOffline = 1, WaitUntil(Function() Output(oSite) IsNot Nothing, 5))
             End Using
@@ -111,7 +111,7 @@ Public Class UpdaterTests
                 End Select
                 Using p As Process = Start(sExe, sCaller, oSite.Temp)
                     Assert.True(AnswerBox(If(sCase = "settings", "オンライン自動更新プログラム", "Jobの更新")), sCase)
-                    Assert.True(p.WaitForExit(20000))
+                    Assert.True(Ended(p))
                 End Using
             Next
         End Using
