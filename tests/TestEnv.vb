@@ -112,11 +112,14 @@ Public Module TestEnv
         Return Registry.CurrentUser.CreateSubKey(RUNONCE_KEY)
     End Function
 
-    ''' <summary>Leaves a replacement pending as dlForm.setRunOnce writes it; returns the temp copy.</summary>
+    ''' <summary>Leaves one replacement pending (none other) as dlForm.setRunOnce writes it; returns the temp copy.</summary>
     Public Function PendingCopy(ByVal sName As String, ByVal sTarget As String, ByVal sContent As String) As String
         Dim sTemp As String = Path.Combine(NewDir(), sName)
         File.WriteAllText(sTemp, sContent)
         Using key As RegistryKey = RunOnceKey()
+            For Each sLeft As String In key.GetValueNames().Where(Function(s) s.StartsWith("np_"))
+                key.DeleteValue(sLeft)
+            Next
             key.SetValue("np_copy_" & sName, " /c copy """ & sTemp & """ """ & sTarget & """")
             key.SetValue("np_del_" & sName, " /c del """ & sTemp & """")
         End Using
