@@ -12,8 +12,14 @@ Public Class DownloaderTests
         Return String.Format("""MyConf:{0}"" ""Caller:{1}""", sIni, oSite.Caller)
     End Function
 
-    Private Shared Function Download(ByVal oSite As Site, ByVal sArgs As String) As Integer
-        Return Run(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs, oSite.Temp)
+    ''' <summary>Runs FileDownload.exe to its end, answering its message box with sButton when one is given; returns its exit code.</summary>
+    Private Shared Function Download(ByVal oSite As Site, ByVal sArgs As String, Optional ByVal sButton As String = "") As Integer
+        If sButton = "" Then Return Run(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs, oSite.Temp)
+        Using p As Process = Start(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs, oSite.Temp)
+            Assert.True(AnswerBox("Jobの更新", sButton))
+            Assert.True(Ended(p))
+            Return p.ExitCode
+        End Using
     End Function
 
     ' Job 8: each outdated file downloaded, copied over the old one with the list's time; the application may start
@@ -36,11 +42,7 @@ Public Class DownloaderTests
         Using oSite As New Site()
             Dim sArgs As String = Downloader(oSite, "offline=1")
             oSite.WriteList("[update]", oSite.Offer("a.txt", "a", dtList, "$$needed$$"))
-            Using p As Process = Start(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs, oSite.Temp)
-                Assert.True(AnswerBox("Jobの更新", "No"))
-                Assert.True(Ended(p))
-                Assert.Equal(0, p.ExitCode)
-            End Using
+            Assert.Equal(0, Download(oSite, sArgs, "No"))
             Assert.False(File.Exists(Path.Combine(oSite.AppDir, "a.txt")))
         End Using
     End Sub
@@ -55,11 +57,7 @@ Public Class DownloaderTests
             oSite.WriteList("[update]", "a.txt?" & oSite.Server.Url & "gone.txt?2026/12/01?09:00:00?4?$$hoped$$")
             Assert.NotEqual(0, Download(oSite, sArgs))
             oSite.WriteList("[update]", oSite.Offer("a.txt", "a", dtList, "$$hoped$$", 5))
-            Using p As Process = Start(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs & " retry", oSite.Temp)
-                Assert.True(AnswerBox("Jobの更新"))
-                Assert.True(Ended(p))
-                Assert.NotEqual(0, p.ExitCode)
-            End Using
+            Assert.NotEqual(0, Download(oSite, sArgs & " retry", "OK"))
             Assert.False(File.Exists(Path.Combine(oSite.AppDir, "a.txt")))
         End Using
     End Sub
