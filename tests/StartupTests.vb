@@ -27,12 +27,13 @@ Public Class StartupTests
     <Fact>
     Public Sub BuildsUpdaterArguments()
         Dim sDir As String = NewDir()
-        CopyPrograms(sDir, "Startup.exe", "SolriRix.exe=SolriRix2.exe", "SolriRix.exe")
-        WriteSjis(Path.Combine(sDir, "tora3.ini"), "[other]", "DebugMode=3")
+        CopyPrograms(sDir, "Startup.exe")
+        CopyPrograms(Path.Combine(sDir, "upd"), "SolriRix.exe=SolriRix2.exe", "SolriRix.exe")
+        WriteSjis(Path.Combine(sDir, "tora3.ini"), "[update]", "updaterdir=upd", "[other]", "DebugMode=3")
         Dim sExe As String = Path.Combine(sDir, "Startup.exe")
         Run(sExe, "checkonly ""C:\dir\\"" User:bob recall", sDir)
         Assert.Contains(String.Format("Call {0} / ""checkonly"" ""C:\dir\\"" ""User:bob"" ""Caller:{1}""" & vbCrLf,
-            Path.Combine(sDir, "SolriRix2.exe"), sExe), ReadLog(sDir))
+            Path.Combine(sDir, "upd", "SolriRix2.exe"), sExe), ReadLog(sDir))
     End Sub
 
     ' Job 2: no updater: the error box, nothing started
