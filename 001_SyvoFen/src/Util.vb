@@ -151,13 +151,16 @@ Public Class Util
             For Each sPrefix As String In New String() {"np_copy_", "np_del_"}
                 For Each sName As String In key.GetValueNames()
                     If sName.StartsWith(sPrefix) Then
-                        Dim mcPaths As MatchCollection = Regex.Matches(CStr(key.GetValue(sName)), """([^""]*)""")
-                        WriteLog(sName & " : " & CStr(key.GetValue(sName)), (1 <= nDebugMode))
+                        Dim sCommand As String = CStr(key.GetValue(sName))
+                        WriteLog(sName & " : " & sCommand, (1 <= nDebugMode))
+                        Dim mcPaths As MatchCollection = Regex.Matches(sCommand, """([^""]*)""")
+                        Dim sFrom As String = mcPaths(0).Groups(1).Value
                         If sPrefix = "np_copy_" Then
-                            File.Copy(mcPaths(0).Groups(1).Value, mcPaths(1).Groups(1).Value, True)
-                            File.SetLastWriteTime(mcPaths(1).Groups(1).Value, File.GetLastWriteTime(mcPaths(0).Groups(1).Value))
+                            Dim sTo As String = mcPaths(1).Groups(1).Value
+                            File.Copy(sFrom, sTo, True)
+                            File.SetLastWriteTime(sTo, File.GetLastWriteTime(sFrom))
                         Else
-                            File.Delete(mcPaths(0).Groups(1).Value)
+                            File.Delete(sFrom)
                         End If
                         key.DeleteValue(sName)
                         bDone = True
