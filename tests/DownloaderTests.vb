@@ -3,8 +3,6 @@ Imports Xunit
 
 ''' <summary>FileDownload.exe (jobs 8 to 10), started as SolriRix.exe starts it.</summary>
 Public Class DownloaderTests
-    Private Shared ReadOnly dtList As New Date(2026, 12, 1, 9, 0, 0)
-
     ''' <summary>FileDownload.exe in upd/ with its settings; returns its arguments.</summary>
     Private Shared Function Downloader(ByVal oSite As Site, ByVal ParamArray settings As String()) As String
         CopyPrograms(Path.Combine(oSite.Root, "upd"), "FileDownload.exe")
@@ -90,16 +88,7 @@ Public Class DownloaderTests
             Dim sArgs As String = Downloader(oSite, "confirm=0", "offline=0")
             WriteSjis(Path.Combine(oSite.AppDir, "tora3.ini"), "[other]", "DebugMode=4")
             oSite.WriteList("[update]", oSite.Offer("a.txt", "a", dtList))
-            Dim sAuth As String = Path.Combine(oSite.Temp, "xauth")
-            If File.Exists(Environment.GetEnvironmentVariable("XAUTHORITY")) Then File.Copy(Environment.GetEnvironmentVariable("XAUTHORITY"), sAuth)
-            Process.Start("chmod", "-R a+rwX " & oSite.Temp).WaitForExit()
-            Dim psi As New ProcessStartInfo("runuser", "-u nobody -- env HOME=" & oSite.Temp & " TEMP=" & oSite.Temp & " TMPDIR=" & oSite.Temp &
-                " XAUTHORITY=" & sAuth & " MONO_IOMAP=all mono " & Path.Combine(oSite.Root, "upd", "FileDownload.exe") & " " & sArgs)
-            psi.UseShellExecute = False
-            Using p As Process = Process.Start(psi)
-                Assert.True(p.WaitForExit(60000))
-                Assert.Equal(0, p.ExitCode)
-            End Using
+            Assert.Equal(0, Run(Path.Combine(oSite.Root, "upd", "FileDownload.exe"), sArgs, oSite.Temp, "nobody"))
             Assert.Contains("--- False" & vbTab & "False" & vbTab & "False" & vbTab & "False" & vbCrLf & "--- Exit For ---", ReadLog(oSite.Temp))
             Assert.False(File.Exists(Path.Combine(oSite.AppDir, "a.txt")))
         End Using

@@ -5,8 +5,6 @@ Imports Xunit
 
 ''' <summary>The SyvoFen library through its public calls (jobs 11 and 12, and the rules the programs rest on).</summary>
 Public Class LibraryTests
-    Private Shared ReadOnly dtList As New Date(2026, 12, 1, 9, 0, 0)
-
     ' Job 11: list1 too short is skipped, list2 missing, list3 fetched as Shift_JIS with the account and a ticks parameter
     <Fact>
     Public Sub FetchFallsBackToLaterListsWithAccountAndTicks()

@@ -14,6 +14,8 @@ Public Module TestEnv
     Public ReadOnly BinDir As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "..", "..", "bin"))
     Public Const RUNONCE_KEY As String = "Software\Microsoft\Windows\CurrentVersion\RunOnce"
     Public ReadOnly SJIS As Encoding = Encoding.GetEncoding("Shift_JIS")
+    ''' <summary>The time the tests' update lists give their files.</summary>
+    Public ReadOnly dtList As New Date(2026, 12, 1, 9, 0, 0)
 
     Public Function NewDir() As String
         Dim sDir As String = Path.Combine(Path.GetTempPath(), "npu-test-" & Guid.NewGuid().ToString("N"))
@@ -42,19 +44,29 @@ Public Module TestEnv
         Return sApp
     End Function
 
-    Public Function Start(ByVal sExe As String, ByVal sArgs As String, ByVal sTemp As String) As Process
+    ''' <summary>Starts a program under mono with sTemp as TEMP; as sUser (through runuser) when one is given, with sTemp as its home and the display's key.</summary>
+    Public Function Start(ByVal sExe As String, ByVal sArgs As String, ByVal sTemp As String, Optional ByVal sUser As String = "") As Process
         Dim psi As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs)
         psi.UseShellExecute = False
         psi.WorkingDirectory = Path.GetDirectoryName(sExe)
         psi.EnvironmentVariables("TEMP") = sTemp
         psi.EnvironmentVariables("TMPDIR") = sTemp
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        If sUser <> "" Then
+            Dim sAuth As String = Path.Combine(sTemp, "xauth")
+            If File.Exists(psi.EnvironmentVariables("XAUTHORITY")) Then File.Copy(psi.EnvironmentVariables("XAUTHORITY"), sAuth, True)
+            Process.Start("chmod", "-R a+rwX " & sTemp).WaitForExit()
+            psi.EnvironmentVariables("XAUTHORITY") = sAuth
+            psi.EnvironmentVariables("HOME") = sTemp
+            psi.Arguments = "-p -u " & sUser & " -- mono " & psi.Arguments
+            psi.FileName = "runuser"
+        End If
         Return Process.Start(psi)
     End Function
 
     ''' <summary>Runs a program to its end and returns its exit code.</summary>
-    Public Function Run(ByVal sExe As String, ByVal sArgs As String, ByVal sTemp As String) As Integer
-        Using p As Process = Start(sExe, sArgs, sTemp)
+    Public Function Run(ByVal sExe As String, ByVal sArgs As String, ByVal sTemp As String, Optional ByVal sUser As String = "") As Integer
+        Using p As Process = Start(sExe, sArgs, sTemp, sUser)
             If Not p.WaitForExit(90000) Then
                 p.Kill()
                 Throw New TimeoutException(sExe & " " & sArgs)

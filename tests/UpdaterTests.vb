@@ -3,8 +3,6 @@ Imports Xunit
 
 ''' <summary>SolriRix.exe (jobs 4 to 7), started as Startup.exe starts it.</summary>
 Public Class UpdaterTests
-    Private Shared ReadOnly dtList As New Date(2026, 12, 1, 9, 0, 0)
-
     ''' <summary>SolriRix.exe and FileDownload.exe in upd/, settings in the caller's tora3.ini.</summary>
     Private Shared Function Updater(ByVal oSite As Site, ByVal ParamArray settings As String()) As String
         CopyPrograms(Path.Combine(oSite.Root, "upd"), "SolriRix.exe", "FileDownload.exe")
