@@ -22,9 +22,9 @@ Public Class UpdaterTests
         Using oSite As New Site()
             Dim sExe As String = Updater(oSite, "[other]", "DebugMode=3")
             oSite.WriteList("[update]", oSite.Offer("data.txt", "version 2", dtList))
-            Run(sExe, """x y"" ""Caller:" & oSite.Caller & """", oSite.Temp)
+            Run(sExe, """x y"" ""C:\dir\\"" ""Caller:" & oSite.Caller & """", oSite.Temp)
             Assert.True(WaitUntil(Function() Output(oSite) IsNot Nothing))
-            Assert.Equal("x y" & vbLf, Output(oSite))
+            Assert.Equal("x y" & vbLf & "C:\dir\" & vbLf, Output(oSite))
             Assert.Equal("version 2", File.ReadAllText(Path.Combine(oSite.AppDir, "data.txt")))
             Assert.Contains(String.Format("Call {0} / ""MyConf:{1}"" ""Caller:{2}""", Path.Combine(oSite.Root, "upd", "FileDownload.exe"),
                 Path.Combine(oSite.AppDir, "tora3.ini"), oSite.Caller), ReadLog(oSite.Temp))

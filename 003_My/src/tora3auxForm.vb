@@ -117,8 +117,9 @@ Public Class tora3auxForm
                     Environment.ExitCode = -1
                 Else
                     ' Unrecognised arguments are kept, each quoted with a leading space, for the
-                    ' application launch. For example, x and y z become ` "x" "y z"`.
-                    sbParamString.AppendFormat(" ""{0}""", curArg)
+                    ' application launch, trailing backslashes doubled so they do not escape the
+                    ' closing quote. For example, x and C:\dir\ become ` "x" "C:\dir\\"`.
+                    sbParamString.AppendFormat(" ""{0}""", curArg & New String("\"c, curArg.Length - curArg.TrimEnd("\"c).Length))
                 End If
             Next
         End If
