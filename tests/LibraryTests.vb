@@ -65,9 +65,9 @@ Public Class LibraryTests
         ClassUpdate.checkUp2Date(sList, tfiTargets, sMessage, bMustUpdate, "", "", sCaller, 0)
         Assert.Equal({"missing.txt", "old.txt", "resized.txt"}, tfiTargets.Select(Function(t) t.FileNoPath))
         Assert.Equal(Path.Combine(sDir, "missing.txt"), tfiTargets(0).File)
-        Assert.Equal("http://srv/missing.txt", tfiTargets(0).URL)
+        Assert.Equal("https://srv/missing.txt", tfiTargets(0).URL)
         Assert.Equal({False, True, False}, tfiTargets.Select(Function(t) t.MustUpdate))
-        Assert.Equal("Version 2" & vbCrLf, sMessage)
+        Assert.Equal("Version 2", sMessage)
         Assert.False(bMustUpdate)
     End Sub
 

@@ -102,7 +102,7 @@ Public Class ClassUpdate
                         sUpdateFile = sTargets(0).Replace("/", "\")
                         sUpdateFile = Util.ParsePath(sUpdateFile, True, sUser, Caller)
                         sUpdateUrl = sTargets(1)
-                        If (sUpdateUrl.IndexOf("http://") < 0 And sUpdateUrl.IndexOf("https://") < 0) Then sUpdateUrl = "http://" & sUpdateUrl
+                        If (sUpdateUrl.IndexOf("http://") < 0 And sUpdateUrl.IndexOf("https://") < 0) Then sUpdateUrl = "https://" & sUpdateUrl
                         Dim sCreationDate As String = sTargets(2)
                         Dim sCreationTime As String = sTargets(3)
                         nSize = CType(sTargets(4), Integer)
@@ -151,7 +151,7 @@ Public Class ClassUpdate
             End Select
         Next
 
-        sMessage = sMessage.TrimEnd(CChar(vbCr))
+        sMessage = sMessage.TrimEnd(vbCrLf.ToCharArray())
 
         If isAll = 0 Then
             sMessage = "更新情報が見つかりませんでした。"
