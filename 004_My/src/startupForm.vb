@@ -144,7 +144,9 @@ Public Class startupForm
             CmdArgs(CmdArgs.Length - 1) = String.Format("User:{0}", System.Environment.UserName)            '親プロセスの引数からユーザー名を取得できない場合は親プロセスのログオン名を渡す
         End If
 
-        Dim proc As Process = UAC.ElevateProcess(Application.ExecutablePath, """" & String.Join("""" & " " & """", CmdArgs) & """", ProcessWindowStyle.Normal)
+        ' Each argument is quoted, its trailing backslashes doubled so they do not escape the
+        ' closing quote, as main does for the updater.
+        Dim proc As Process = UAC.ElevateProcess(Application.ExecutablePath, """" & String.Join("""" & " " & """", Array.ConvertAll(CmdArgs, Function(s) s & New String("\"c, s.Length - s.TrimEnd("\"c).Length))) & """", ProcessWindowStyle.Normal)
         If proc IsNot Nothing Then
             ' Waiting lets this instance start the updater only after the elevated instance has
             ' finished.
