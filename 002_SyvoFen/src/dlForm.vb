@@ -284,18 +284,20 @@ Public Class dlForm
                     Dim sTimestamp As String = tfiTargets(nCount).Timestamp
                     Dim bMust As Boolean = tfiTargets(nCount).MustUpdate
                     Dim bObsolete As Boolean = tfiTargets(nCount).AllowObsolete
+                    Dim bFileFailed As Boolean = True
                     If Directory.Exists(sSaveFolder) Then
 
-                        bDlFailed = bDlFailed Or saveFile(cIniTora3, sSaveFolder, sFilenameNoPath, oWebClient, _
+                        bFileFailed = saveFile(cIniTora3, sSaveFolder, sFilenameNoPath, oWebClient, _
                             sFileUrl, sMessage)
+                        bDlFailed = bDlFailed Or bFileFailed
 
-                        bMustUpdate = bMustUpdate Or (bDlFailed And bMust)
+                        bMustUpdate = bMustUpdate Or (bFileFailed And bMust)
                     Else
                         bDlFailed = True
                         bMustUpdate = bMustUpdate Or bMust
                         sMessage = String.Format("{0}エラーの内容：" & "保存先のフォルダ {1} がありません。{0}", vbLf, sSaveFolder)
                     End If
-                    If bDlFailed Then
+                    If bFileFailed Then
                         Util.WriteLog(sFilename & " : 保存に失敗", (1 <= nDebugMode))
                         bMustErr = bMustErr Or (bMustUpdate And Not bObsolete) Or bMust
                     Else
@@ -665,6 +667,10 @@ Public Class dlForm
         ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs _
         ) Handles bwUpdate.RunWorkerCompleted
 
+        ' When the work failed, e.Result would rethrow its exception: end as not updated instead.
+        If e.Error IsNot Nothing Then
+            Environment.Exit(0)
+        End If
         Dim bExecApp As Boolean = CType(CType(e.Result, ArrayList)(0), Boolean)
         Dim sExecute As String = CType(CType(e.Result, ArrayList)(1), String)
         Dim sErr As String = CType(CType(e.Result, ArrayList)(2), String)
@@ -679,8 +685,8 @@ Public Class dlForm
         Util.WriteLog( _
             String.Format( _
                 "*** Exit FileDownload ({0}@{1} / Admin:{2}) ***", _
-                Domain, _
                 User, _
+                Domain, _
                 Util.IsAdministrator() _
             ), _
             (0 < nDebugMode) _

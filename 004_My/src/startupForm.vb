@@ -124,7 +124,7 @@ Public Class startupForm
             SyvoFen.Util.WriteLog(String.Format("Call {0} / {1}", psi.FileName, psi.Arguments), (3 <= nDebug))
             Process.Start(psi)
         End If
-        SyvoFen.Util.WriteLog(String.Format("*** Exit startup ({0}@{1} / Admin:{2}) ***", strDomainname, strUsername, SyvoFen.Util.IsAdministrator()), (0 < nDebug))
+        SyvoFen.Util.WriteLog(String.Format("*** Exit startup ({0}@{1} / Admin:{2}) ***", strUsername, strDomainname, SyvoFen.Util.IsAdministrator()), (0 < nDebug))
     End Sub
 
     ''' <summary>
