@@ -89,7 +89,7 @@ Public Class dlForm
         Dim cTora3 As cIni = Nothing
         Dim nDebugMode As Integer = 0
         Dim arrsMessage As ArrayList
-        Dim sQuote As String = Chr(34)
+        Dim sBuffer As String = ""
         Dim sUpdaterDir As String = ""
         Dim bExecApp As Boolean = True
         Dim bMustUpdate As Boolean = False
@@ -148,7 +148,7 @@ Public Class dlForm
         Me.bwUpdate.ReportProgress(10, Tora3Ini.sAppName & "の更新")
 
         ' 最新のファイルの情報を取得する
-        sErr = ClassUpdate.getUpdateInfo(Tora3Ini, sQuote, bExecApp, nDebugMode)
+        sErr = ClassUpdate.getUpdateInfo(Tora3Ini, sBuffer, bExecApp, nDebugMode)
         Me.bwUpdate.ReportProgress(15)
 
         If Not bExecApp Then
@@ -181,7 +181,7 @@ Public Class dlForm
             sErr = ""
             bMustUpdate = (Tora3Ini.nOffline = 0)
             ClassUpdate.checkUp2Date( _
-                sQuote, _
+                sBuffer, _
                 tcfiTargets, _
                 sErr, _
                 bMustUpdate, _

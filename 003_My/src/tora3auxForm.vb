@@ -57,7 +57,7 @@ Public Class tora3auxForm
     <STAThread()> _
     Public Shared Sub Main(CmdArgs As String())
         ' コマンドラインデータを分解する
-        Dim DQ As String = Chr(&H22)
+        Dim strBuffer As String = ""
 
         Dim bInstall As Boolean = True
 
@@ -213,7 +213,7 @@ Public Class tora3auxForm
 
         ' Checking update Information no2.tar.lzhというファイル、中の更新ファイルリストファイル
         ' を取ってくる
-        strMessage = SyvoFen.ClassUpdate.getUpdateInfo(iniServer, DQ, bInstall, DebugMode)
+        strMessage = SyvoFen.ClassUpdate.getUpdateInfo(iniServer, strBuffer, bInstall, DebugMode)
         If bInstall = False Then
             ' 更新できなかった（失敗or更新情報が無いor更新の必要が無い）
             If iniServer.nOffline = 1 Then
@@ -250,7 +250,7 @@ Public Class tora3auxForm
             ' 編集された時間を比較し、それが同じか古ければその時刻が正しいはず
             ' その時刻と"UpdateDate="と言う文字列から始まっている行を比較し、
             ' 同じならバージョンは最新と判断する
-            SyvoFen.ClassUpdate.checkUp2Date(DQ, lstFileList, strMessage, bIsInstall, Domain, User, Caller, DebugMode)
+            SyvoFen.ClassUpdate.checkUp2Date(strBuffer, lstFileList, strMessage, bIsInstall, Domain, User, Caller, DebugMode)
             If bCheckOnly Then
                 If Not bIsInstall Then
                     ' Any single file with MustUpdate makes the result mandatory.
