@@ -276,7 +276,7 @@ Public Class dlForm
                 Dim sLineHead As String = "* "
                 Util.WriteLog(sLineHead & tfiTargets.Count.ToString, (5 <= nDebugMode))
                 For nCount As Integer = 0 To tfiTargets.Count - 1
-                    Util.WriteLog(Chr(9) & nCount.ToString, (5 <= nDebugMode))
+                    Util.WriteLog(vbTab & nCount.ToString, (5 <= nDebugMode))
                     Dim sFileUrl As String = tfiTargets(nCount).URL
                     Dim sFilename As String = tfiTargets(nCount).File
                     Dim sFilenameNoPath As String = tfiTargets(nCount).FileNoPath

@@ -152,7 +152,7 @@ Public Class tora3auxForm
         Else
             ' In check-only mode a missing settings file exits silently with exit code -1.
             If Not bCheckOnly Then
-                MessageBox.Show("設定ファイルが見つかりませんでした。" & Chr(&HA) & "プログラムの開発元にお問い合わせください。" & Chr(&HA) & Chr(&HA) & "（" & strMyConfFile & "）", _
+                MessageBox.Show("設定ファイルが見つかりませんでした。" & vbLf & "プログラムの開発元にお問い合わせください。" & vbLf & vbLf & "（" & strMyConfFile & "）", _
                                 "オンライン自動更新プログラム", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
             Exit Sub
@@ -220,9 +220,9 @@ Public Class tora3auxForm
                 ' オフライン扱い
                 bInstall = True
                 If Not bCheckOnly Then
-                    MessageBox.Show("更新情報の取得ができませんでした。" & Chr(10) & _
-                                                "しばらく経ってからお試し下さい。" & Chr(10) & _
-                                                "（" & strMessage & "）" & Chr(10) & Chr(10) & _
+                    MessageBox.Show("更新情報の取得ができませんでした。" & vbLf & _
+                                                "しばらく経ってからお試し下さい。" & vbLf & _
+                                                "（" & strMessage & "）" & vbLf & vbLf & _
                                                 iniServer.sAppName & "は起動します。", _
                                                 iniServer.sAppName & "の更新", _
                                                 MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -232,9 +232,9 @@ Public Class tora3auxForm
             Else
                 ' オフライン非対応プログラムは終了
                 If Not bCheckOnly Then
-                    MessageBox.Show("更新情報の取得ができませんでした。" & Chr(10) & _
-                                    "しばらく経ってからお試し下さい。" & Chr(10) & _
-                                    "（" & strMessage & "）" & Chr(10) & Chr(10) & _
+                    MessageBox.Show("更新情報の取得ができませんでした。" & vbLf & _
+                                    "しばらく経ってからお試し下さい。" & vbLf & _
+                                    "（" & strMessage & "）" & vbLf & vbLf & _
                                     "取得できるようになるまで" & iniServer.sAppName & "は起動できません。" _
                                     , _
                                     iniServer.sAppName & "の更新", _
@@ -323,10 +323,10 @@ Public Class tora3auxForm
                     ' launched.
                     bInstall = (iniServer.nOffline = 1)
                     If bInstall Then
-                        strMessage = "更新しませんでした。" & Chr(10) & _
+                        strMessage = "更新しませんでした。" & vbLf & _
                             "できるだけ早めに更新して下さい。"
                     Else
-                        strMessage = "更新しませんでした。" & Chr(10) & _
+                        strMessage = "更新しませんでした。" & vbLf & _
                             "更新が完了するまで" & iniServer.sAppName & "は起動できません。"
                     End If
                 End Try
@@ -357,7 +357,7 @@ Public Class tora3auxForm
                                     iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
             Catch ex As System.Exception
-                MessageBox.Show("以下のエラーが発生しました。プログラムの開発元にお問い合わせください。" & Chr(13) & Chr(10) & ex.Message, _
+                MessageBox.Show("以下のエラーが発生しました。プログラムの開発元にお問い合わせください。" & vbCrLf & ex.Message, _
                                 iniServer.sAppName & "の更新", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         Else
