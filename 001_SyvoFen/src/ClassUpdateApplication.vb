@@ -72,27 +72,27 @@ Public Class ClassUpdate
     Public Shared Sub checkUp2Date(ByVal sBuffer As String, ByRef tfiTargets As List(Of TargetFileInfo), ByRef sMessage As String, ByRef bMustUpdate As Boolean, ByVal sDomain As String, ByVal sUser As String, ByVal Caller As String, ByVal nDebugMode As Integer)
 
         Dim bIsTargetUpdate As Boolean
-        Dim isAll As Integer = 0
-        Dim files As System.IO.FileInfo
+        Dim nSection As Integer = 0
+        Dim fiUpdateFile As System.IO.FileInfo
         sBuffer = sBuffer.Replace(vbCr, "")
         For Each line As String In sBuffer.Split(CChar(vbLf))
 
             bIsTargetUpdate = False
             Select Case line.ToLower()
                 Case "[update]"
-                    isAll = 1
+                    nSection = 1
                 Case "[message]"
-                    isAll = 2
+                    nSection = 2
                 Case "[other]"
-                    isAll = 3
+                    nSection = 3
             End Select
 
-            Select Case isAll
+            Select Case nSection
                 Case 1
                     Dim sUpdateFile As String
                     Dim sUpdateUrl As String
                     Dim nSize As Integer
-                    Dim sTargets As String() = line.Split(CChar("?"))
+                    Dim sTargets As String() = line.Split("?"c)
                     If sTargets.GetLength(0) < 5 Then
                         If sTargets(0) = "$$needed$$" Then
                             bMustUpdate = True
@@ -117,11 +117,11 @@ Public Class ClassUpdate
                                         Util.WriteLog(sUpdateFile & " is up to date.", 4 <= nDebugMode)
                                         bIsTargetUpdate = False
                                     Else
-                                        files = New System.IO.FileInfo(sUpdateFile)
+                                        fiUpdateFile = New System.IO.FileInfo(sUpdateFile)
                                         Util.WriteLog(String.Format("Recent files{0} My files", vbTab), 3 <= nDebugMode)
-                                        Util.WriteLog(nSize.ToString() & vbTab & files.Length.ToString(), 3 <= nDebugMode)
-                                        Util.WriteLog(String.Format("{1} {2}{0}{3}{0}({4})", vbTab, sCreationDate, sCreationTime, files.CreationTime.ToString("yyyy/MM/dd HH:mm:ss"), Math.Abs(files.CreationTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds).ToString()), 3 <= nDebugMode)
-                                        If (2.0 <= Math.Abs(files.CreationTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds) AndAlso 2.0 <= Math.Abs(files.LastWriteTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds)) OrElse (Math.Abs(files.CreationTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds) < 2.0 AndAlso files.Length <> nSize) Then
+                                        Util.WriteLog(nSize.ToString() & vbTab & fiUpdateFile.Length.ToString(), 3 <= nDebugMode)
+                                        Util.WriteLog(String.Format("{1} {2}{0}{3}{0}({4})", vbTab, sCreationDate, sCreationTime, fiUpdateFile.CreationTime.ToString("yyyy/MM/dd HH:mm:ss"), Math.Abs(fiUpdateFile.CreationTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds).ToString()), 3 <= nDebugMode)
+                                        If (2.0 <= Math.Abs(fiUpdateFile.CreationTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds) AndAlso 2.0 <= Math.Abs(fiUpdateFile.LastWriteTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds)) OrElse (Math.Abs(fiUpdateFile.CreationTime.Subtract(DateTime.ParseExact(sCreationDate & " " & sCreationTime, "yyyy/MM/dd HH:mm:ss", Nothing)).TotalSeconds) < 2.0 AndAlso fiUpdateFile.Length <> nSize) Then
                                             bIsTargetUpdate = True
                                             Util.WriteLog(sUpdateFile & " is old file.", 2 <= nDebugMode)
                                         Else
@@ -153,7 +153,7 @@ Public Class ClassUpdate
 
         sMessage = sMessage.TrimEnd(vbCrLf.ToCharArray())
 
-        If isAll = 0 Then
+        If nSection = 0 Then
             sMessage = "更新情報が見つかりませんでした。"
         End If
 
