@@ -59,7 +59,7 @@ Public Class tora3auxForm
         ' コマンドラインデータを分解する
         Dim strBuffer As String = ""
 
-        Dim bInstall As Boolean = True
+        Dim bExecApp As Boolean = True
 
         ' noexecが指定されているときは実行せずに終了する
         Dim bNoExec As Boolean = False
@@ -71,8 +71,8 @@ Public Class tora3auxForm
         Dim bMyUpdate As Boolean = False
         Dim strUpdateDir As String = ""
 
-        ' 更新セットがすべてインストールされた？
-        Dim bIsInstall As Boolean = False
+        ' 更新しないと起動できない？
+        Dim bMustUpdate As Boolean = False
 
         ' 更新内容
         Dim strMessage As String = ""
@@ -213,12 +213,12 @@ Public Class tora3auxForm
 
         ' Checking update Information no2.tar.lzhというファイル、中の更新ファイルリストファイル
         ' を取ってくる
-        strMessage = SyvoFen.ClassUpdate.getUpdateInfo(iniServer, strBuffer, bInstall, DebugMode)
-        If bInstall = False Then
+        strMessage = SyvoFen.ClassUpdate.getUpdateInfo(iniServer, strBuffer, bExecApp, DebugMode)
+        If bExecApp = False Then
             ' 更新できなかった（失敗or更新情報が無いor更新の必要が無い）
             If iniServer.nOffline = 1 Then
                 ' オフライン扱い
-                bInstall = True
+                bExecApp = True
                 If Not bCheckOnly Then
                     MessageBox.Show("更新情報の取得ができませんでした。" & vbLf & _
                                                 "しばらく経ってからお試し下さい。" & vbLf & _
@@ -245,24 +245,24 @@ Public Class tora3auxForm
                 Exit Sub
             End If
         Else
-            ' Only applications without offline support start with bIsInstall set.
-            bIsInstall = (iniServer.nOffline = 0)
+            ' Only applications without offline support start with bMustUpdate set.
+            bMustUpdate = (iniServer.nOffline = 0)
             ' 編集された時間を比較し、それが同じか古ければその時刻が正しいはず
             ' その時刻と"UpdateDate="と言う文字列から始まっている行を比較し、
             ' 同じならバージョンは最新と判断する
-            SyvoFen.ClassUpdate.checkUp2Date(strBuffer, lstFileList, strMessage, bIsInstall, Domain, User, Caller, DebugMode)
+            SyvoFen.ClassUpdate.checkUp2Date(strBuffer, lstFileList, strMessage, bMustUpdate, Domain, User, Caller, DebugMode)
             If bCheckOnly Then
-                If Not bIsInstall Then
+                If Not bMustUpdate Then
                     ' Any single file with MustUpdate makes the result mandatory.
                     For pt As Integer = 0 To (lstFileList.Count - 1)
-                        bIsInstall = bIsInstall Or lstFileList(pt).MustUpdate
+                        bMustUpdate = bMustUpdate Or lstFileList(pt).MustUpdate
                     Next
                 End If
                 ' Check-only result is the file count times ten, plus one if an update is
                 ' mandatory. For example, three files with one marked MustUpdate give 31, and no
                 ' files give 0.
                 Environment.ExitCode = lstFileList.Count * 10
-                If bIsInstall Then
+                If bMustUpdate Then
                     Environment.ExitCode += 1
                 End If
             Else
@@ -309,7 +309,7 @@ Public Class tora3auxForm
                             SyvoFen.Util.WriteLog(String.Format("Return from {0} / {1}", psiDownloader.FileName, processDLL.ExitCode), (3 <= DebugMode))
                             ' Blocks until the downloader ends. A nonzero exit code means the
                             ' application may be launched.
-                            bInstall = processDLL.ExitCode <> 0
+                            bExecApp = processDLL.ExitCode <> 0
                             processDLL.Dispose()
                             processDLL = Nothing
                         Else
@@ -321,8 +321,8 @@ Public Class tora3auxForm
                 Catch ex As System.Exception
                     ' When the download step throws, only offline-capable applications are still
                     ' launched.
-                    bInstall = (iniServer.nOffline = 1)
-                    If bInstall Then
+                    bExecApp = (iniServer.nOffline = 1)
+                    If bExecApp Then
                         strMessage = "更新しませんでした。" & vbLf & _
                             "できるだけ早めに更新して下さい。"
                     Else
@@ -334,7 +334,7 @@ Public Class tora3auxForm
         End If
 
         ' 起動
-        If bInstall And (Not bNoExec) AndAlso Not bCheckOnly AndAlso iniServer.sExecute <> "" Then
+        If bExecApp And (Not bNoExec) AndAlso Not bCheckOnly AndAlso iniServer.sExecute <> "" Then
             Try
                 If IO.File.Exists(iniServer.sExecute) Then
                     ' 更新セットがすべてインストールされ、起動指定と起動アプリファイル名が
