@@ -11,9 +11,8 @@ Public Class startupForm
         Dim icObj As SyvoFen.cIni
         Dim strUpdaterDir As String
         Dim i As Integer
-        Dim len As Integer
         Dim buf As String
-        Dim goOn As Boolean = False
+        Dim bHasUser As Boolean = False
         Dim strUsername As String
         Dim strDomainname As String
 
@@ -31,8 +30,7 @@ Public Class startupForm
         strUpdaterDir = SyvoFen.Util.GetUpdaterDir(strUpdaterDir, Application.ExecutablePath)
         strUsername = SyvoFen.Util.GetUsernameFromArguments(CmdArgs, System.Environment.UserName)
         strDomainname = SyvoFen.Util.GetDomainnameFromArguments(CmdArgs, System.Environment.UserDomainName)
-        Dim dt As Date = DateTime.Now
-        SyvoFen.Util.WriteLog(dt.ToString("yyyy/MM/dd HH:mm:ss"), 0 < nDebug)
+        SyvoFen.Util.WriteLog(DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss"), 0 < nDebug)
 
         SyvoFen.Util.WriteLog(String.Format("*** {0}({1}) ({2}@{3} / Admin:{4}) ***", System.IO.Path.GetFileName(Application.ExecutablePath), SyvoFen.Util.GetFileVersion(Application.ExecutablePath), strUsername, strDomainname, SyvoFen.Util.IsAdministrator()), (0 < nDebug))
         SyvoFen.Util.WriteLog(String.Join(" ", CmdArgs), (1 < nDebug))
@@ -64,8 +62,7 @@ Public Class startupForm
         End Try
 
         '----- UpdaterへGUI以外で指定する引数を追加 -----
-        len = CmdArgs.Length
-        If 0 < len Then
+        If 0 < CmdArgs.Length Then
             For Each buf In CmdArgs
                 If (buf.IndexOf("retry") = 0 OrElse buf.IndexOf("recall") = 0) Then
                     ' Appends nothing, so retry and recall markers are not passed on to the
@@ -75,7 +72,7 @@ Public Class startupForm
                     UpdaterArgs.AppendFormat(" ""{0}""", buf)
                     ' When the caller supplied User:, the default Domain and User entries below
                     ' are skipped.
-                    goOn = True
+                    bHasUser = True
                 Else
                     ' Trailing backslashes are doubled so they do not escape the closing quote
                     ' added below. For example, C:\dir\ becomes "C:\dir\\", which the updater
@@ -91,7 +88,7 @@ Public Class startupForm
         End If
 
         UpdaterArgs.AppendFormat(" ""Caller:{0}""", Application.ExecutablePath)
-        If goOn = False Then
+        If bHasUser = False Then
             UpdaterArgs.AppendFormat(" ""Domain:{0}""", System.Environment.UserDomainName)
             UpdaterArgs.AppendFormat(" ""User:{0}""", System.Environment.UserName)
         End If
