@@ -94,7 +94,7 @@ Public Class dlForm
         Dim bExecApp As Boolean = True
         Dim bMustUpdate As Boolean = False
         Dim sErr As String = ""
-        Dim tcfiTargets As New List(Of TargetFileInfo)
+        Dim tfiTargets As New List(Of TargetFileInfo)
         Dim sTora3Ini As String = Nothing
 
         Dim sdBuf As New StringBuilder
@@ -182,7 +182,7 @@ Public Class dlForm
             bMustUpdate = (Tora3Ini.nOffline = 0)
             ClassUpdate.checkUp2Date( _
                 sBuffer, _
-                tcfiTargets, _
+                tfiTargets, _
                 sErr, _
                 bMustUpdate, _
                 Domain, _
@@ -190,7 +190,7 @@ Public Class dlForm
                 Caller, _
                 nDebugMode _
             )
-            If 0 < tcfiTargets.Count Then
+            If 0 < tfiTargets.Count Then
                 If sErr = "" Then
                     If bMustUpdate Then
                         sErr = "更新が必要なファイルが見つかりました。" & vbCrLf & _
@@ -202,8 +202,8 @@ Public Class dlForm
                             "更新しますか?"
                     End If
                 End If
-                Me.bwUpdate.ReportProgress(20, tcfiTargets.Count)
-                sErr = doUpdate(Tora3Ini, tcfiTargets, sErr, bMustUpdate, bExecApp, nDebugMode)
+                Me.bwUpdate.ReportProgress(20, tfiTargets.Count)
+                sErr = doUpdate(Tora3Ini, tfiTargets, sErr, bMustUpdate, bExecApp, nDebugMode)
             End If
         End If
 
@@ -238,7 +238,7 @@ Public Class dlForm
         Dim sErr As String = ""
         Dim bSizeMismatch As Boolean = False
         Dim bDlFailed As Boolean = False
-        Dim bFallocFailed As Boolean = False
+        Dim bCopyFailed As Boolean = False
 
         Dim sSaveFolder As String
         If User = "" Then
@@ -322,7 +322,7 @@ Public Class dlForm
                                     Util.IsAdministrator().ToString, _
                                     (4 <= nDebugMode) _
                                 )
-                                bFallocFailed = True
+                                bCopyFailed = True
                                 bMustErr = bMustErr Or (bMustUpdate And Not bObsolete) Or bMust
                                 If TypeOf ex Is System.UnauthorizedAccessException AndAlso Not Util.IsAdministrator() Then
                                     ' 再起動すべき
@@ -402,7 +402,7 @@ Public Class dlForm
                             prcRecall.WaitForExit()
                             bExecApplication = (prcRecall.ExitCode <> 0)
                             If bExecApplication Then
-                                bFallocFailed = False
+                                bCopyFailed = False
                                 bMustErr = False
                                 Return ""
                             End If
@@ -418,7 +418,7 @@ Public Class dlForm
                 End If
 
                 bMustUpdate = bMustUpdate And bMustErr
-                bExecApplication = Not bDlFailed And Not bFallocFailed And bMustUpdate Or _
+                bExecApplication = Not bDlFailed And Not bCopyFailed And bMustUpdate Or _
                                     (Not bMustUpdate)
 
                 If bExecApplication Then
@@ -433,7 +433,7 @@ Public Class dlForm
                                 cIniTora3.sAppName & "を起動します。"
                         End If
                     Else
-                        If bFallocFailed Then
+                        If bCopyFailed Then
                             sMessage = "一部のファイルはWindowsの再起動後に更新されます。" + vbLf + _
                                 cIniTora3.sAppName & "を起動します。"
                         Else
